@@ -166,6 +166,8 @@ Module mdlReliability
                                     ' Fn to Consolidate the reports based on OU 
                                     Consolidate_Report()
                                 End If
+                                ' Cleared so the next report list does not mix with these rows.
+                                ds1.Clear()
 
                             Else
                                 ErrMsg = "Output path not defined -" & DBString.ToString & "-" & sOUInst.ToString
@@ -199,6 +201,7 @@ Main_exit:
     ''' </summary>
     Public Sub ReportGeneration()
 
+        On Error Resume Next
         Dim i As Integer
         AdoConn.ConnectionString = "PROVIDER=SQLOLEDB;DATA SOURCE=" & ServerName & ";DATABASE=" & DBString.ToString & ";USER ID= '" & UserName & "';PASSWORD= '" & Password & "'"
         AdoConn.CommandTimeout = 0
@@ -316,13 +319,12 @@ Main_exit:
             ds3.Clear()
 
             exObj.DisplayAlerts = True
-            Try
-                ' If the macro fails, the error is logged and the report is still flagged, saved
-                ' and uploaded.
-                ErrorReturn = exObj.Run("FinalMacro", "" & oGenPath & "", "" & getVersionNo & "", "" & Templatepath & "")
-            Catch ex As Exception
-                Call Errorlog(ex.Message)
-            End Try
+            ' If the macro fails, the error is logged and the report is still flagged, saved
+            ' and uploaded. A Try block cannot stand beside On Error, so Err is checked instead.
+            ErrorReturn = exObj.Run("FinalMacro", "" & oGenPath & "", "" & getVersionNo & "", "" & Templatepath & "")
+            If Err.Number > 0 Then
+                Call Errorlog(Err.Description)
+            End If
 
             ' Removing VBA modules through VBE needs Excel to allow programmatic access to the VBA
             ' project. If that is refused, the error is logged and the workbook is saved with the
@@ -373,17 +375,16 @@ Main_exit:
             Sfilename = Report_Year.ToString & "_" & Report_Month_Char & "_" & FleetName & "_" & sTemplateName & ".xls"
 
             Dim ftpClient As New System.Net.WebClient
-            Try
-                With ftpClient
-                    .Credentials = New System.Net.NetworkCredential("FTP_USER", "FTP_PASSWORD")
-                    ' FtpPath is joined to the file name with no separator, so the configured path
-                    ' must end with a slash. A failed upload is only logged, and the saved file
-                    ' stays in oGenPath.
-                    .UploadFile(FtpPath & Sfilename, genFilePath)
-                End With
-            Catch ex As Exception
-                Call Errorlog(ex.Message)
-            End Try
+            With ftpClient
+                .Credentials = New System.Net.NetworkCredential("FTP_USER", "FTP_PASSWORD")
+                ' FtpPath is joined to the file name with no separator, so the configured path
+                ' must end with a slash. A failed upload is only logged, and the saved file
+                ' stays in oGenPath.
+                .UploadFile(FtpPath & Sfilename, genFilePath)
+            End With
+            If Err.Number > 0 Then
+                Call Errorlog(Err.Description)
+            End If
 Main_exit:
         Next
         ' Reached only when the connection opened; an open failure jumps past this to the end.
@@ -415,6 +416,8 @@ Def_Chart_ErrExit:
         If dsSetOption.Tables(0).Rows.Count > 0 Then
             SetOptn = dsSetOption.Tables(0).Rows(0).Item(0).ToString
         End If
+        ' Fill appends, so the next OU would otherwise read this OU's row.
+        dsSetOption.Clear()
         If SetOptn = 0 Then
 
             ' Groups are listed across all OU instances. The query below keeps only rows of the
