@@ -15,8 +15,9 @@ Public Class Harness
     Public Sub New()
         Directory.CreateDirectory(Output)
         Directory.CreateDirectory(Ftp)
+        Directory.CreateDirectory(Path.Combine(Folder, "Templates"))
         For Each template In Directory.GetFiles(Path.Combine(Root, "src", "Templates"))
-            File.Copy(template, Path.Combine(Directory.CreateDirectory(Path.Combine(Folder, "Templates")).FullName, Path.GetFileName(template)))
+            File.Copy(template, Path.Combine(Folder, "Templates", Path.GetFileName(template)))
         Next
         Dim xml As String = Path.Combine(Folder, "Templates", "ReliabilityReports.xml")
         File.WriteAllText(xml, File.ReadAllText(xml).Replace("</Reports>", File.ReadAllText(Path.Combine(Root, "tests", "fixture", "reports.xml")) & "</Reports>"))
