@@ -70,7 +70,7 @@ Module mdlReliability
     Dim qryCommandText As String
     Dim sNoOfCol, sMulstartRow, sMulstartColumn, SheetVar, rangevar As Object
     Dim vbcom As Object
-    Dim Sfilename, FtpPath As String
+    Dim Sfilename, FtpPath, FtpUser, FtpPassword As String
 
     Sub Main()
 
@@ -79,8 +79,8 @@ Module mdlReliability
         On Error GoTo Main_exit
 
         ' Deploy.ini is read by line position from the working directory: server, user, password,
-        ' database list, template folder, output folder, FTP path. A missing line reads as Nothing
-        ' and trims to "".
+        ' database list, template folder, output folder, FTP path, FTP user, FTP password. A missing
+        ' line reads as Nothing and trims to "".
         sRead = New StreamReader("Deploy.ini")
         ServerName = Trim(sRead.ReadLine)
         UserName = Trim(sRead.ReadLine)
@@ -89,6 +89,8 @@ Module mdlReliability
         Templatepath = Trim(sRead.ReadLine)
         oGenPath = Trim(sRead.ReadLine)
         FtpPath = Trim(sRead.ReadLine)
+        FtpUser = Trim(sRead.ReadLine)
+        FtpPassword = Trim(sRead.ReadLine)
         sRead.Close()
 
         ' Example: "DB1;DB2;" yields "DB1", "DB2" and "". The loop stops at the first empty entry,
@@ -190,9 +192,12 @@ Main_exit:
             ErrMsg = oCurrDatabase & "-" & Err.Description
             Call Errorlog(ErrMsg)
         End If
-        ' Discards the last workbook, unsaved, if Excel still has one open, then ends Excel.
-        If exObj.Workbooks.Count > 0 Then exwb.Close(False)
-        exObj.Quit()
+        ' Discards the last workbook, unsaved, if Excel still has one open, then ends Excel. Excel
+        ' is not started when reading Deploy.ini failed.
+        If Not exObj Is Nothing Then
+            If exObj.Workbooks.Count > 0 Then exwb.Close(False)
+            exObj.Quit()
+        End If
 
     End Sub
     ''' <summary>
@@ -272,6 +277,7 @@ Main_exit:
 
             If Err.Number > 0 Then
                 ErrMsg = oCurrDatabase & "- Execution of Report SP - " & Err.Description
+                exwb.Close(False)
                 Call Errorlog(ErrMsg)
                 GoTo Main_exit
             End If
@@ -319,10 +325,12 @@ Main_exit:
             ds3.Clear()
 
             exObj.DisplayAlerts = True
-            ' If the macro fails, the error is logged and the report is still flagged, saved
-            ' and uploaded. A Try block cannot stand beside On Error, so Err is checked instead.
+            ' If the macro fails, the error is logged and sent as its return, and the report is
+            ' still flagged, saved and uploaded. A Try block cannot stand beside On Error, so Err
+            ' is checked instead.
             ErrorReturn = exObj.Run("FinalMacro", "" & oGenPath & "", "" & getVersionNo & "", "" & Templatepath & "")
             If Err.Number > 0 Then
+                ErrorReturn = Err.Description
                 Call Errorlog(Err.Description)
             End If
 
@@ -370,13 +378,13 @@ Main_exit:
             End If
             ' The existing file was deleted first because DisplayAlerts is on, and overwriting
             ' would otherwise raise a prompt in an unattended run.
-            exwb.SaveAs(genFilePath, 18)
+            exwb.SaveAs(genFilePath, Excel.XlFileFormat.xlWorkbookNormal)
             exwb.Close()
             Sfilename = Report_Year.ToString & "_" & Report_Month_Char & "_" & FleetName & "_" & sTemplateName & ".xls"
 
             Dim ftpClient As New System.Net.WebClient
             With ftpClient
-                .Credentials = New System.Net.NetworkCredential("FTP_USER", "FTP_PASSWORD")
+                .Credentials = New System.Net.NetworkCredential(FtpUser, FtpPassword)
                 ' FtpPath is joined to the file name with no separator, so the configured path
                 ' must end with a slash. A failed upload is only logged, and the saved file
                 ' stays in oGenPath.
@@ -418,7 +426,7 @@ Def_Chart_ErrExit:
         End If
         ' Fill appends, so the next OU would otherwise read this OU's row.
         dsSetOption.Clear()
-        If SetOptn = 0 Then
+        If SetOptn = "0" Then
 
             ' Groups are listed across all OU instances. The query below keeps only rows of the
             ' current one, so a group may yield no rows.
@@ -472,11 +480,11 @@ Def_Chart_ErrExit:
                         End If
                     End If
                 Next
-                ' Taken from the last row read; the book is saved as
-                ' <YearMonth>_<ReportGroup>.Doc.
-                FileName = YrMnt.ToString & "_" & RptGrp
+                ' The book is saved as <YearMonth>_<ReportGroup>.Doc, and only when the group has
+                ' rows for this OU.
+                FileName = YearMonth & "_" & ReportGroup
                 GetLoginPath = oGenPath
-                If ErrFlag = "N" Then
+                If ErrFlag = "N" And FlagY = 1 Then
                     Call ConsolidateWord(GetLoginPath, FileName)
                 Else
                     GoTo Def_Nextyexit
@@ -540,10 +548,11 @@ Def_Nextyexit:
                     End If
                 Next
                 ' The book is named <YearMonth>_<FleetId>. ConsolidateWord records it under
-                ' ReportFleet, which equals FleetId for every row of this group.
+                ' ReportFleet, which equals FleetId for every row of this group. It is made only
+                ' when the fleet has rows for this OU.
                 FileName = YrMnt & "_" & FleetId
                 GetLoginPath = oGenPath.ToString
-                If ErrFlag = "N" Then
+                If ErrFlag = "N" And FlagY = 1 Then
                     Call ConsolidateWord(GetLoginPath, FileName)
                 Else
                     GoTo Def_Nextyexit1
@@ -614,7 +623,7 @@ Def_Dump_Err:
             cmd.CommandType = CommandType.Text
             ' This branch must match the grouping chosen in Consolidate_Report, because the name
             ' rebuilt here has to equal FileName.
-            If SetOptn = 0 Then
+            If SetOptn = "0" Then
                 'Call User Procedure for Update the Path and Status
                 Strfile = YearMonth & "_" & ReportGroup & ".Doc"
                 ' '%' is passed in place of the fleet here, and in place of the report group in
@@ -641,7 +650,7 @@ Def_Dump_Err:
             Dim ftpClient As New System.Net.WebClient
             Try
                 With ftpClient
-                    .Credentials = New System.Net.NetworkCredential("FTP_USER", "FTP_PASSWORD")
+                    .Credentials = New System.Net.NetworkCredential(FtpUser, FtpPassword)
                     .UploadFile(FtpPath & Sfilename, genFilePath)
                 End With
             Catch ex As Exception

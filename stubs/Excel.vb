@@ -31,6 +31,11 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
+    ' SaveAs writes the same text whatever the format.
+    Public Enum XlFileFormat
+        xlWorkbookNormal = -4143
+    End Enum
+
     Public Class Workbooks
         Inherits List(Of Workbook)
 

@@ -52,6 +52,30 @@ Public Class BookTests
         Assert.True(File.Exists(Path.Combine(run.Ftp, "2026_Jul_F3.Doc")))
     End Sub
 
+    ' Groups and fleets are listed across OU instances; each OU makes books only of its own, under
+    ' their own names. An OU with no option row groups by fleet.
+    <Fact>
+    Public Sub EachOUMakesOnlyItsOwnBooks()
+        Dim secondOU As String = "INSERT INTO depdb.fw_admin_RmSdepUnit VALUES (2, 'BasRA', DATABASE()); UPDATE Basra_Report_Request SET OuInstance = 2 WHERE FleetName = 'F1';"
+        Harness.Database("t_book_ou_group", "0", Harness.Requests("G", "F1", "Fleet Summary") & Harness.Requests("G", "F2", "Fleet Hours") & secondOU &
+                         "INSERT INTO basra_set_option_dtl VALUES (2, 'RPTBOOKGEN', '0', 'D');")
+        Harness.Database("t_book_ou_fleet", "1", Harness.Requests("G", "F1", "Fleet Summary") & Harness.Requests("G", "F2", "Fleet Hours") & secondOU)
+        Dim run As New Harness
+        run.Touch("Index.docx", "2026_Jul_F1_Fleet Summary.docx", "2026_Jul_F2_Fleet Hours.docx")
+
+        Assert.Equal("", run.Start("t_book_ou_group;"))
+        Assert.Equal(Book(run, "Index.docx", "2026_Jul_F1_Fleet Summary.docx"), Saved(run, "2026_Jul_Group A.Doc"))
+        Assert.Equal(Book(run, "Index.docx", "2026_Jul_F2_Fleet Hours.docx"), Saved(run, "2026_Jul_Group B.Doc"))
+        Assert.Equal("1" & vbTab & "Group B" & vbTab & "2026_Jul_Group B.Doc" & vbLf & "2" & vbTab & "Group A" & vbTab & "2026_Jul_Group A.Doc",
+                     Harness.Query("t_book_ou_group", "SELECT OuInstance, ReportGroup, FileName FROM Basra_Rel_Consolidation ORDER BY OuInstance, FileName"))
+
+        Assert.Equal("", run.Start("t_book_ou_fleet;"))
+        Assert.Equal(Book(run, "Index.docx", "2026_Jul_F1_Fleet Summary.docx"), Saved(run, "2026_Jul_F1.Doc"))
+        Assert.Equal(Book(run, "Index.docx", "2026_Jul_F2_Fleet Hours.docx"), Saved(run, "2026_Jul_F2.Doc"))
+        Assert.Equal("1" & vbTab & "F2" & vbTab & "2026_Jul_F2.Doc" & vbLf & "2" & vbTab & "F1" & vbTab & "2026_Jul_F1.Doc",
+                     Harness.Query("t_book_ou_fleet", "SELECT OuInstance, FleetId, FileName FROM Basra_Rel_Consolidation ORDER BY OuInstance, FileName"))
+    End Sub
+
     ' A missing document is logged by name, and the book is made with the others.
     <Fact>
     Public Sub AMissingDocumentIsLoggedAndLeftOut()

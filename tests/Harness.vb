@@ -76,11 +76,17 @@ Public Class Harness
 
     ''' <summary>Runs the program to its end; returns ErrorLog.txt, or "" where it wrote none.</summary>
     Public Function Start(ByVal databases As String, Optional ByVal ftpPath As String = Nothing) As String
-        File.WriteAllLines(Path.Combine(Folder, "Deploy.ini"), {"localhost", "basra", "basra", databases, "Templates", Output, If(ftpPath, "file://" & Ftp & "/")})
+        File.WriteAllLines(Path.Combine(Folder, "Deploy.ini"), {"localhost", "basra", "basra", databases, "Templates", Output, If(ftpPath, "file://" & Ftp & "/"), "FTP_USER", "FTP_PASSWORD"})
+        Return Run()
+    End Function
+
+    ''' <summary>Runs the program with the Deploy.ini in place, if any; it must end by itself, with exit code 0.</summary>
+    Public Function Run() As String
         Dim info As New ProcessStartInfo("mono", Path.Combine(Root, "src", "bin", "Debug", "net48", "ReliabilityAnalysis2005.exe")) With {.WorkingDirectory = Folder}
         info.Environment("MONO_IOMAP") = "all"
         Using program = Process.Start(info)
             Assert.True(program.WaitForExit(120000), "the program did not end by itself")
+            Assert.Equal(0, program.ExitCode)
         End Using
         Dim log As String = Path.Combine(Folder, "ErrorLog.txt")
         Return If(File.Exists(log), File.ReadAllText(log), "")

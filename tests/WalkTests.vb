@@ -16,4 +16,10 @@ Public Class WalkTests
         Assert.StartsWith("t_walk_none-OU - Component(BasRA)", lines(1))
         Assert.StartsWith("Output path not defined -t_walk_out-1---", lines(2))
     End Sub
+
+    ' Without Deploy.ini there is nothing to do: the failure is logged and the program ends normally.
+    <Fact>
+    Public Sub AMissingDeployIniIsLogged()
+        Assert.Contains("Deploy.ini", New Harness().Run())
+    End Sub
 End Class
