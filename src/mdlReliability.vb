@@ -47,7 +47,7 @@ Module mdlReliability
     Dim OUINSTANCE, FleetId As String
     Dim RptOrder As Integer
     Dim GetReportName, RptGrp, YrMnt, ReportName As String
-    Dim GetLoginPath As String
+    Dim OutputPath As String
 
     Dim FlagY, j As Integer
     Dim GetDocumentName, FileName As String
@@ -215,7 +215,7 @@ Main_exit:
         If Err.Number > 0 Then
             ErrMsg = oCurrDatabase & "-" & Err.Description
             Call Errorlog(ErrMsg)
-            GoTo Def_Chart_ErrExit
+            GoTo Def_ErrExit
 
         End If
         exObj.Visible = True
@@ -237,9 +237,7 @@ Main_exit:
             If Err.Number > 0 Then
                 ErrMsg = oCurrDatabase & "- XML file - " & Err.Description
                 Call Errorlog(ErrMsg)
-                ' This Main_exit is the label at the end of the row loop, not the one in Main; it
-                ' skips to the next report row.
-                GoTo Main_exit
+                GoTo Def_NextReport
             End If
 
             ' Fetching the attributes of a report from xml file
@@ -279,7 +277,7 @@ Main_exit:
                 ErrMsg = oCurrDatabase & "- Execution of Report SP - " & Err.Description
                 exwb.Close(False)
                 Call Errorlog(ErrMsg)
-                GoTo Main_exit
+                GoTo Def_NextReport
             End If
 
             ' Each pass uses one Column element and one result set, so the procedure must return
@@ -393,11 +391,11 @@ Main_exit:
             If Err.Number > 0 Then
                 Call Errorlog(Err.Description)
             End If
-Main_exit:
+Def_NextReport:
         Next
         ' Reached only when the connection opened; an open failure jumps past this to the end.
         AdoConn.Close()
-Def_Chart_ErrExit:
+Def_ErrExit:
 
     End Sub
     ''' <summary>
@@ -457,7 +455,7 @@ Def_Chart_ErrExit:
                 For j = 0 To dsConsGroup.Tables(0).Rows.Count - 1
                     If FlagY = 0 Then
                         GetDocumentName = "Index.docx"
-                        Call ConsolidateExcel(GetDocumentName)
+                        Call InsertDocument(GetDocumentName)
                         FlagY = 1
                     End If
 
@@ -474,7 +472,7 @@ Def_Chart_ErrExit:
                             ' The file <YearMonth>_<FleetId>_<ReportName>.docx is read from
                             ' oGenPath.
                             GetDocumentName = YrMnt & "_" & FleetId & "_" & ReportName & ".docx"
-                            Call ConsolidateExcel(GetDocumentName)
+                            Call InsertDocument(GetDocumentName)
                         Else
                             GoTo Def_Nextyexit
                         End If
@@ -483,9 +481,9 @@ Def_Chart_ErrExit:
                 ' The book is saved as <YearMonth>_<ReportGroup>.Doc, and only when the group has
                 ' rows for this OU.
                 FileName = YearMonth & "_" & ReportGroup
-                GetLoginPath = oGenPath
+                OutputPath = oGenPath
                 If ErrFlag = "N" And FlagY = 1 Then
-                    Call ConsolidateWord(GetLoginPath, FileName)
+                    Call ConsolidateWord(OutputPath, FileName)
                 Else
                     GoTo Def_Nextyexit
                 End If
@@ -527,7 +525,7 @@ Def_Nextyexit:
                 For y = 0 To dsConsGroup.Tables(0).Rows.Count - 1
                     If FlagY = 0 Then
                         GetDocumentName = "Index.docx"
-                        Call ConsolidateExcel(GetDocumentName)
+                        Call InsertDocument(GetDocumentName)
                         FlagY = 1
                     End If
 
@@ -541,7 +539,7 @@ Def_Nextyexit:
                     If ReportFleet = FleetId And YearMonth = YrMnt Then
                         If ErrFlag = "N" Then
                             GetDocumentName = YrMnt & "_" & FleetId & "_" & ReportName & ".docx"
-                            Call ConsolidateExcel(GetDocumentName)
+                            Call InsertDocument(GetDocumentName)
                         Else
                             GoTo Def_Nextyexit1
                         End If
@@ -551,9 +549,9 @@ Def_Nextyexit:
                 ' ReportFleet, which equals FleetId for every row of this group. It is made only
                 ' when the fleet has rows for this OU.
                 FileName = YrMnt & "_" & FleetId
-                GetLoginPath = oGenPath.ToString
+                OutputPath = oGenPath.ToString
                 If ErrFlag = "N" And FlagY = 1 Then
-                    Call ConsolidateWord(GetLoginPath, FileName)
+                    Call ConsolidateWord(OutputPath, FileName)
                 Else
                     GoTo Def_Nextyexit1
                 End If
@@ -580,7 +578,7 @@ Def_Nextyexit1:
         Err.Clear()
         ErrMsg = ""
     End Sub
-    Sub ConsolidateExcel(ByRef GetDocumentName As String)
+    Sub InsertDocument(ByRef GetDocumentName As String)
 
         Dim sFileName As String
         Dim iSheetNo As Integer
@@ -600,7 +598,7 @@ Def_Nextyexit1:
 Def_Dump_Err:
 
     End Sub
-    Sub ConsolidateWord(ByRef GetLoginPath As String, ByVal FileName As String)
+    Sub ConsolidateWord(ByRef OutputPath As String, ByVal FileName As String)
 
         Dim Strfile As String
 
@@ -619,7 +617,7 @@ Def_Dump_Err:
             wdObj.Selection.Delete(word.WdUnits.wdWord, 1)
             ' The document added last in Consolidate_Report is the active one, so the footer edits
             ' above and this SaveAs apply to the same document.
-            wdDoc.SaveAs(GetLoginPath & "\" & FileName & ".Doc")
+            wdDoc.SaveAs(OutputPath & "\" & FileName & ".Doc")
             cmd.CommandType = CommandType.Text
             ' This branch must match the grouping chosen in Consolidate_Report, because the name
             ' rebuilt here has to equal FileName.
@@ -646,7 +644,7 @@ Def_Dump_Err:
 
             cmd.ExecuteNonQuery()
             Sfilename = FileName & ".Doc"
-            genFilePath = GetLoginPath & "\" & FileName & ".Doc"
+            genFilePath = OutputPath & "\" & FileName & ".Doc"
             Dim ftpClient As New System.Net.WebClient
             Try
                 With ftpClient
