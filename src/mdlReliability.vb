@@ -303,7 +303,7 @@ Main_exit:
             adoRs = Nothing
 
             txtfilepath = oGenPath & "\" & Report_Year & "_" & Report_Month_Char & "_" & FleetName & "_" & Rpt_Name & ".txt"
-            If File.Exists(txtfilepath) = True Then
+            If File.Exists(txtfilepath) Then
                 File.Delete(txtfilepath)
             End If
 
@@ -326,7 +326,7 @@ Main_exit:
             ' If the macro fails, the error is logged and sent as its return, and the report is
             ' still flagged, saved and uploaded. A Try block cannot stand beside On Error, so Err
             ' is checked instead.
-            ErrorReturn = exObj.Run("FinalMacro", "" & oGenPath & "", "" & getVersionNo & "", "" & Templatepath & "")
+            ErrorReturn = exObj.Run("FinalMacro", oGenPath, getVersionNo, Templatepath)
             If Err.Number > 0 Then
                 ErrorReturn = Err.Description
                 Call Errorlog(Err.Description)
@@ -679,7 +679,7 @@ Def_Dump_Err:
 
             GetDocumentName = YrMnt & "_" & FleetId & "_" & ReportName & ".doc"
             docdelpath = oGenPath.ToString & "\" & GetDocumentName
-            If (System.IO.File.Exists(docdelpath) = True) Then
+            If (System.IO.File.Exists(docdelpath)) Then
 
             End If
 
@@ -695,18 +695,17 @@ Def_Dump_Err:
         AdoConn.ConnectionTimeout = 0
         AdoConn.Open()
 
-        Dim xmlFilePath1, RptNme1 As String
+        Dim xmlFilePath1 As String
         xmlFilePath1 = Templatepath & "\" & "ReliabilityReports.xml"
         oxmlobj.Load(xmlFilePath1)
 
         Rpt_Name = "Report Index"
 
-        RptNme1 = Rpt_Name
-        oReport = oxmlobj.SelectSingleNode("/Reports/Report[@Name='" & RptNme1 & "']")
+        oReport = oxmlobj.SelectSingleNode("/Reports/Report[@Name='" & Rpt_Name & "']")
         sTemplateName = oReport.Attributes.Item(1).Value.ToString
         sMltcnt = oReport.Attributes.Item(2).Value.ToString
 
-        oColumns = oxmlobj.SelectSingleNode("/Reports/Report[@Name='" & RptNme1 & "']/Column")
+        oColumns = oxmlobj.SelectSingleNode("/Reports/Report[@Name='" & Rpt_Name & "']/Column")
         TemRepPath1 = Templatepath & "\" & sTemplateName & ".xls"
         exwb = exObj.Workbooks.Add(TemRepPath1)
         exObj.Visible = False
@@ -751,7 +750,7 @@ Def_Dump_Err:
         AdoConn.Close()
 
         exObj.Application.DisplayAlerts = False
-        ErrorReturn = exObj.Run("FinalMacro", "" & oGenPath.ToString & "", "" & Templatepath & "")
+        ErrorReturn = exObj.Run("FinalMacro", oGenPath, Templatepath)
         ErrorReturn = Replace(ErrorReturn, "'", "''")
         Dim genFilePath1 As String
         genFilePath1 = oGenPath.ToString & "\" & "Generated_" & sTemplateName & ".xls"
