@@ -16,7 +16,7 @@ Public Class BookTests
         Return Regex.Replace(run.Read(name), "Footer .*", "Footer")
     End Function
 
-    ' J3 and J4 with option 0: one book per report group and month, with its own index.
+    ' With option 0, one book per report group and month, with its own index.
     <Fact>
     Public Sub OptionZeroMakesABookPerReportGroup()
         Harness.Database("t_book_group", "0", Harness.Requests("G", "F1", "Fleet Defects", "Fleet Summary", "Fleet Hours"))

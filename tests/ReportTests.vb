@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 Public Class ReportTests
-    ' J2: a workbook per pending request in each database, filled at the XML's cells, flagged,
+    ' A workbook per pending request in each database, filled at the XML's cells, flagged,
     ' saved and uploaded.
     <Fact>
     Public Sub EachRequestOfEachDatabaseIsMadeFlaggedAndUploaded()

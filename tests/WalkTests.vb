@@ -1,7 +1,7 @@
 Imports Xunit
 
 Public Class WalkTests
-    ' J1: each failure of the walk is one line in ErrorLog.txt, and the run goes on with the next database.
+    ' Each failure of the walk is one line in ErrorLog.txt, and the run goes on with the next database.
     <Fact>
     Public Sub EachFailingDatabaseIsLoggedInTurn()
         Harness.Database("t_walk_none", "1", "DELETE FROM depdb.fw_admin_RmSdepUnit WHERE DBNAME = 't_walk_none';")
